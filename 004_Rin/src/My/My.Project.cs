@@ -1,0 +1,19 @@
+namespace Rin.My
+{
+
+    [global::Microsoft.VisualBasic.HideModuleNameAttribute(),
+     global::System.Diagnostics.DebuggerNonUserCodeAttribute(),
+     global::Microsoft.VisualBasic.CompilerServices.StandardModuleAttribute()]
+    internal sealed class MySettingsProperty
+    {
+
+        [global::System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")]
+        internal static global::Rin.My.MySettings Settings
+        {
+            get
+            {
+                return global::Rin.My.MySettings.Default;
+            }
+        }
+    }
+}
