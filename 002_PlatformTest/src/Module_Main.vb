@@ -10,6 +10,23 @@ Module Module_Main
     Public CMD_Head As String
     Public clientId As String
     Public Client As WebQQ_Interface.WebQQ_Client
+    Sub Main()
+        Load_Configuration()
+        If Not Check_Network() Then
+            Show_Log("网络不可用")
+            Return
+        End If
+        Client = New WebQQ_Client(QQ_Number, QQ_Password, clientId, CMD_Head)
+        If Not Client.Login() Then
+            Show_Log("登录失败：" & Client.Login_Message)
+            Return
+        End If
+        Show_Log(Client.Login_Message)
+        If AI_MainClass IsNot Nothing Then Show_Text(AI_MainClass.Init(Client))
+        Do
+            Client.Poll()
+        Loop
+    End Sub
     Public Sub Load_Configuration()
         ' Seeds Rnd so each run draws a different fallback client id.
         Randomize()

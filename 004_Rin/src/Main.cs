@@ -204,11 +204,14 @@ namespace Rin
         [MethodImplAttribute(MethodImplOptions.NoInlining | MethodImplOptions.NoOptimization)]
         public static void Initiallize_DataBase()
         {
-            Data_Source = Rin.My.MyProject.Application.Info.DirectoryPath + "\\Rin.sqlite";
+            Data_Source = System.IO.Path.Combine(Rin.My.MyProject.Application.Info.DirectoryPath, "Rin.sqlite");
             System.Data.SQLite.SQLiteConnectionStringBuilder Conn_Str = new System.Data.SQLite.SQLiteConnectionStringBuilder();
             Conn_Str.DataSource = Data_Source;
             Data_Connection.ConnectionString = Conn_Str.ToString();
             Data_Connection.Open();
+            System.Data.SQLite.SQLiteCommand StaticCmd = new System.Data.SQLite.SQLiteCommand(Data_Connection);
+            StaticCmd.CommandText = "CREATE TABLE IF NOT EXISTS Library(Keyword TEXT, Answer TEXT); CREATE TABLE IF NOT EXISTS Reply(Keyword TEXT, Answer TEXT)";
+            StaticCmd.ExecuteNonQuery();
         }
         public static void Del_Library_Item(String Keyword)
         {
