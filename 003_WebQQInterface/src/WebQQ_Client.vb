@@ -115,7 +115,7 @@ Public Class WebQQ_Client
                 Case "face"
                     Message.Contents.Add(New QQ_Message_Content(Part(1), Content_Type.Face))
                 Case "cface", "offpic"
-                    Message.Contents.Add(New QQ_Message_Content(Part(1).ToString(Formatting.None), Content_Type.Picture))
+                    Message.Contents.Add(New QQ_Message_Content(Part.ToString(Formatting.None), Content_Type.Picture))
                 Case Else
                     Message.Contents.Add(New QQ_Message_Content(Part.ToString(Formatting.None), Content_Type.Unknown))
             End Select
