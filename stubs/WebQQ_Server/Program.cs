@@ -24,7 +24,7 @@ namespace WebQQ_Server
 
         /// <summary>What the robot sent, as the r=JSON of each send_buddy_msg2 or send_qun_msg2.</summary>
         public readonly BlockingCollection<JObject> Sent = new BlockingCollection<JObject>();
-        public TimeSpan Poll_Wait = TimeSpan.FromSeconds(30);
+        readonly TimeSpan Poll_Wait = TimeSpan.FromSeconds(30);
 
         readonly JObject Account;
         readonly HttpListener Listener = new HttpListener();
