@@ -41,9 +41,8 @@ Module Module_Main
         AI = Config_Lastnode.SelectSingleNode("AI").InnerText
         CMD_Password = Config_Lastnode.SelectSingleNode("CMD_Password").InnerText
         CMD_Head = Config_Lastnode.SelectSingleNode("CMD_Head").InnerText
-        ' Rnd is in [0, 1), so the generated id falls in [800000, 900000) and may carry a
-        ' fraction, e.g. "853421.7".
-        If clientId = "" Then clientId = CStr(800000 + Rnd() * 100000)
+        ' Rnd is in [0, 1), so the generated id is a whole number in [800000, 900000).
+        If clientId = "" Then clientId = CStr(800000 + Int(Rnd() * 100000))
         Try
             Dim AI_Main As System.Reflection.Assembly
             AI_Main = Reflection.Assembly.LoadFile(My.Application.Info.DirectoryPath & "\" & AI)

@@ -133,6 +133,11 @@ Public Class QQ_Message
 
     Public Font As New QQ_Font
 
+    ''' <summary>
+    ''' The client the message arrived at, which a QQ_Message_Sender built from it replies through.
+    ''' </summary>
+    Public Client As WebQQ_Client
+
     Public Function GetString() As String
 
         Dim Rtn As String = ""
@@ -189,6 +194,7 @@ Public Class QQ_Message_Sender
     Public Sub New(ByVal Message As QQ_Message)
         Target = Message.from_uin
         IsGroup = Message.From_Group
+        Client = Message.Client
     End Sub
 
     Public Sub Send(ByVal Message As String)

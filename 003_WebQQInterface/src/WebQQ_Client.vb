@@ -98,12 +98,12 @@ Public Class WebQQ_Client
         RaiseEvent On_Command_Arrive(If(Message.From_Group, Message.send_uin, Message.from_uin), If(Message.From_Group, Message.from_uin, "0"), Parts(0), If(Parts.Length > 1, Parts(1).Trim, ""))
     End Sub
 
-    Private Shared Function To_Message(ByVal Item As JToken) As QQ_Message
+    Private Function To_Message(ByVal Item As JToken) As QQ_Message
         Dim Value As JToken = Item("value")
         Dim Message As New QQ_Message With {.msg_id = Value("msg_id"), .from_uin = Value("from_uin"), .to_uin = Value("to_uin"),
             .msg_id2 = Value("msg_id2"), .msg_type = Value("msg_type"), .reply_ip = Value("reply_ip"), .time = Value("time"),
             .group_code = Value("group_code"), .send_uin = Value("send_uin"), .seq = Value("seq"), .info_seq = Value("info_seq"),
-            .From_Group = (CStr(Item("poll_type")) = "group_message")}
+            .From_Group = (CStr(Item("poll_type")) = "group_message"), .Client = Me}
         For Each Part As JToken In Value("content")
             If Part.Type = JTokenType.String Then
                 Message.Contents.Add(New QQ_Message_Content(Part))

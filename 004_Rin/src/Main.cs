@@ -58,7 +58,8 @@ namespace Rin
                 {
                     string Keyword = Param.Substring(0, Strings.InStr(Param, " ", Microsoft.VisualBasic.CompareMethod.Binary) - 1);
                     string[] Answers = Database.Find_Reply_Items(Keyword);
-                    int Index = (int)System.Math.Round(Conversions.ToDouble(Param.Split(new char[] { ' ' }, StringSplitOptions.RemoveEmptyEntries)[1]) - 1.0);
+                    string Number = Param.Split(new char[] { ' ' }, StringSplitOptions.RemoveEmptyEntries).ElementAtOrDefault(1);
+                    int Index = Information.IsNumeric(Number) ? (int)System.Math.Round(Conversions.ToDouble(Number) - 1.0) : -1;
                     if (Index >= 0 && Index < Answers.Length)
                     {
                         Database.Del_Reply_Item(Keyword, Answers[Index]);
@@ -167,7 +168,7 @@ namespace Rin
                     case 3:
                     case 4:
                     case 5:
-                        Sender.Send("欢送" + Client.Friend_List.Get_Name_From_Id(Sender.Target));
+                        Sender.Send("欢送" + Client.Friend_List.Get_Name_From_Id(Message.From_Group ? Message.send_uin : Sender.Target));
                         break;
                     case 6:
                     case 7:
@@ -176,7 +177,7 @@ namespace Rin
                         break;
                 }
             }
-            else if (Message.GetString().ToLower().Contains("goodbye"))Client.Send_Text_Message(Message.from_uin, "All your wifi is belong to us", false, 3180000);
+            else if (Message.GetString().ToLower().Contains("goodbye"))Client.Send_Text_Message(Message.from_uin, "All your wifi is belong to us", Message.From_Group, 3180000);
             else if (MessageStr.Contains("卖个萌"))
             {
                 List<JToken> Complex_Content = new List<JToken>();
@@ -245,6 +246,7 @@ namespace Rin
             StaticCmd.CommandText = "SELECT * FROM Library WHERE (Keyword=@Keyword)";
             StaticCmd.Parameters.AddWithValue("@Keyword", Keyword);
             System.Data.SQLite.SQLiteDataReader reader = StaticCmd.ExecuteReader();
+            using (reader)
             while (reader.Read())return Conversions.ToString(reader["Answer"]);
             reader = null;
             return null;
@@ -283,6 +285,7 @@ namespace Rin
             StaticCmd.CommandText = "SELECT * FROM Reply WHERE (Keyword=@Keyword)";
             StaticCmd.Parameters.AddWithValue("@Keyword", Keyword);
             System.Data.SQLite.SQLiteDataReader reader = StaticCmd.ExecuteReader();
+            using (reader)
             while (reader.Read())Results.Add(Conversions.ToString(reader["Answer"]));
             reader = null;
             return Results.ToArray();

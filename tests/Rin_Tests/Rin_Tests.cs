@@ -45,6 +45,7 @@ public class Rin_Tests
         Text("buddy 10001 cmd.调教 晚安 明天见");
         Assert.Equal("晚安有多种回复方式哦，您要让铃忘掉那一种呢？\r1. 好梦\r2. 明天见", Text("buddy 10001 cmd.撤销调教 晚安"));
         Assert.Equal("铃记得晚安貌似没有第3种回答啊QAQ", Text("buddy 10001 cmd.撤销调教 晚安 3"));
+        Assert.Equal("铃记得晚安貌似没有第0种回答啊QAQ", Text("buddy 10001 cmd.撤销调教 晚安 三"));
         Assert.Equal("铃现在应该已经不知道如何回答晚安了QAQ", Text("buddy 10001 cmd.撤销调教 晚安 1"));
         Assert.Equal("明天见", Text("buddy 10001 晚安"));
         Assert.Equal("铃现在应该已经不知道如何回答晚安了QAQ", Text("buddy 10001 cmd.撤销调教 晚安"));

@@ -88,6 +88,8 @@ Public Class WebQQ_Tests
         Assert.Equal({"14", "[""cface"",""a.jpg""]", "[""shake""]", "看"}, Messages(2).Contents.Select(Function(C) C.Value))
         Assert.Equal("看", Messages(2).GetString)
         Assert.Equal({"黑体", "12", "ff0000", "1"}, {Messages(2).Font.Name, Messages(2).Font.Size, Messages(2).Font.Color, CStr(Messages(2).Font.Style(0))})
+        Call New QQ_Message_Sender(Messages(1)).Send("好")
+        Assert.Equal("20001", CStr(Take_Sent()("group_uin")))
     End Sub
 
     <Fact>
