@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Text;
 using WebQQ_Interface;
-using System.Runtime.CompilerServices;
 using Newtonsoft.Json.Linq;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
@@ -197,12 +196,10 @@ namespace Rin
     }
 
 
-    [Microsoft.VisualBasic.CompilerServices.StandardModule]
     internal sealed class Database
     {
         static String Data_Source;
         static System.Data.SQLite.SQLiteConnection Data_Connection = new System.Data.SQLite.SQLiteConnection();
-        [MethodImplAttribute(MethodImplOptions.NoInlining | MethodImplOptions.NoOptimization)]
         public static void Initiallize_DataBase()
         {
             Data_Source = System.IO.Path.Combine(Rin.My.MyProject.Application.Info.DirectoryPath, "Rin.sqlite");
