@@ -25,9 +25,8 @@ namespace Rin
         public void On_Command_Arrive(string sender,string group, string cmd, string Param)
         {
             String msg_target = (Conversions.ToDouble(group)==0) ? sender : group;
-            String command = cmd;
-            if (command == "rin")Client.Send_Text_Message(msg_target, "我是镜音リン，2012年11月27日由金坷居士创造\r我的可用命令有:学习、撤销学习、调教、撤销调教", Conversions.ToBoolean(group), 3180000);
-            else if (command == "学习")
+            if (cmd == "rin")Client.Send_Text_Message(msg_target, "我是镜音リン，2012年11月27日由金坷居士创造\r我的可用命令有:学习、撤销学习、调教、撤销调教", Conversions.ToBoolean(group), 3180000);
+            else if (cmd == "学习")
             {
                 if (Param.Contains(" "))
                 {
@@ -36,7 +35,7 @@ namespace Rin
                 }
                 else Client.Send_Text_Message(msg_target, "嗯？您的格式好像不正确，铃没法学习，正确的格式是：\rcmd.学习 关键字 答案", Conversions.ToBoolean(group), 3180000);
             }
-            else if(command=="调教")
+            else if(cmd=="调教")
             {
                 if (Param.Contains(" "))
                 {
@@ -46,12 +45,12 @@ namespace Rin
                 else Client.Send_Text_Message(msg_target, "嗯？您的格式好像不正确，不可以这样调教铃QAQ\r正确的格式是：cmd.调教 关键字 答案", Conversions.ToBoolean(group), 3180000);
 
             }
-            else if (command == "撤销学习")
+            else if (cmd == "撤销学习")
             {
                 Database.Del_Library_Item(Param);
                 Client.Send_Text_Message(msg_target, "铃现在应该已经不知道" + Param + "是什么了QAQ", Conversions.ToBoolean(group), 3180000);
             }
-            else if(command=="撤销调教")
+            else if(cmd=="撤销调教")
             {
                 if (Param.Contains(" "))
                 {
@@ -99,7 +98,7 @@ namespace Rin
                 else
                 {
                     Buddy_Msg(Message);
-                    Console.WriteLine(Client.Friend_List.Get_Name_From_Id(Message.from_uin).ToString() + "(" + Message.msg_id.ToString() + "):" + Message.GetString().ToString());
+                    Console.WriteLine(Client.Friend_List.Get_Name_From_Id(Message.from_uin) + "(" + Message.msg_id + "):" + Message.GetString());
                 }
             }
         }
@@ -130,7 +129,7 @@ namespace Rin
             string[] ReplyAnsers = Database.Find_Reply_Items(MessageStr);
             if (ReplyAnsers.Length > 0)
             {
-                Sender.Send(ReplyAnsers[(int)Math.Round(Microsoft.VisualBasic.Conversion.Int(Microsoft.VisualBasic.VBMath.Rnd()*ReplyAnsers.Length))]);
+                Sender.Send(ReplyAnsers[(int)Microsoft.VisualBasic.Conversion.Int(Microsoft.VisualBasic.VBMath.Rnd()*ReplyAnsers.Length)]);
                 return true;
             }
             if (MessageStr.Contains("铃") || MessageStr.Contains("镜音") || (MessageStr.Contains("你好") && !Message.From_Group))
@@ -245,7 +244,6 @@ namespace Rin
             System.Data.SQLite.SQLiteDataReader reader = StaticCmd.ExecuteReader();
             using (reader)
             while (reader.Read())return Conversions.ToString(reader["Answer"]);
-            reader = null;
             return null;
         }
 
@@ -284,7 +282,6 @@ namespace Rin
             System.Data.SQLite.SQLiteDataReader reader = StaticCmd.ExecuteReader();
             using (reader)
             while (reader.Read())Results.Add(Conversions.ToString(reader["Answer"]));
-            reader = null;
             return Results.ToArray();
         }
 
