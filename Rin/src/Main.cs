@@ -4,6 +4,7 @@ using System.Linq;
 using System.Text;
 using WebQQ_Interface;
 using Newtonsoft.Json.Linq;
+using System.Data.SQLite;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 
@@ -31,7 +32,7 @@ namespace Rin
                 if (Param.Contains(" "))
                 {
                     Database.Add_Library_Item(Param);
-                    Client.Send_Text_Message(msg_target, "学习成功！铃现在已经知道" + Param.Substring(0, Strings.InStr(Param, " ", Microsoft.VisualBasic.CompareMethod.Binary) - 1) + "是什么了，来考考我吧~", Conversions.ToBoolean(group), 3180000);
+                    Client.Send_Text_Message(msg_target, "学习成功！铃现在已经知道" + Param.Substring(0, Strings.InStr(Param, " ", CompareMethod.Binary) - 1) + "是什么了，来考考我吧~", Conversions.ToBoolean(group), 3180000);
                 }
                 else Client.Send_Text_Message(msg_target, "嗯？您的格式好像不正确，铃没法学习，正确的格式是：\rcmd.学习 关键字 答案", Conversions.ToBoolean(group), 3180000);
             }
@@ -40,7 +41,7 @@ namespace Rin
                 if (Param.Contains(" "))
                 {
                     Database.Add_Reply_Item(Param);
-                    Client.Send_Text_Message(msg_target, "调教成功！铃现在已经知道如何回答" + Param.Substring(0, Strings.InStr(Param, " ", Microsoft.VisualBasic.CompareMethod.Binary) - 1) + "了，来试试吧~", Conversions.ToBoolean(group), 3180000);
+                    Client.Send_Text_Message(msg_target, "调教成功！铃现在已经知道如何回答" + Param.Substring(0, Strings.InStr(Param, " ", CompareMethod.Binary) - 1) + "了，来试试吧~", Conversions.ToBoolean(group), 3180000);
                 }
                 else Client.Send_Text_Message(msg_target, "嗯？您的格式好像不正确，不可以这样调教铃QAQ\r正确的格式是：cmd.调教 关键字 答案", Conversions.ToBoolean(group), 3180000);
 
@@ -54,10 +55,10 @@ namespace Rin
             {
                 if (Param.Contains(" "))
                 {
-                    string Keyword = Param.Substring(0, Strings.InStr(Param, " ", Microsoft.VisualBasic.CompareMethod.Binary) - 1);
+                    string Keyword = Param.Substring(0, Strings.InStr(Param, " ", CompareMethod.Binary) - 1);
                     string[] Answers = Database.Find_Reply_Items(Keyword);
                     string Number = Param.Split(new char[] { ' ' }, StringSplitOptions.RemoveEmptyEntries).ElementAtOrDefault(1);
-                    int Index = Information.IsNumeric(Number) ? (int)System.Math.Round(Conversions.ToDouble(Number) - 1.0) : -1;
+                    int Index = Information.IsNumeric(Number) ? (int)Math.Round(Conversions.ToDouble(Number) - 1.0) : -1;
                     if (Index >= 0 && Index < Answers.Length)
                     {
                         Database.Del_Reply_Item(Keyword, Answers[Index]);
@@ -114,7 +115,7 @@ namespace Rin
 
         public Boolean Common_Msg(QQ_Message Message)
         {
-            Microsoft.VisualBasic.VBMath.Randomize();
+            VBMath.Randomize();
             String MessageStr = Message.GetString();
             MessageStr = MessageStr.Substring(0, MessageStr.Length - 1);
             QQ_Message_Sender Sender = new QQ_Message_Sender(Client, Message.from_uin, Message.From_Group);
@@ -129,12 +130,12 @@ namespace Rin
             string[] ReplyAnsers = Database.Find_Reply_Items(MessageStr);
             if (ReplyAnsers.Length > 0)
             {
-                Sender.Send(ReplyAnsers[(int)Microsoft.VisualBasic.Conversion.Int(Microsoft.VisualBasic.VBMath.Rnd()*ReplyAnsers.Length)]);
+                Sender.Send(ReplyAnsers[(int)Conversion.Int(VBMath.Rnd()*ReplyAnsers.Length)]);
                 return true;
             }
             if (MessageStr.Contains("铃") || MessageStr.Contains("镜音") || (MessageStr.Contains("你好") && !Message.From_Group))
             {
-                switch ((int)Microsoft.VisualBasic.Conversion.Int(Microsoft.VisualBasic.VBMath.Rnd() * 8))
+                switch ((int)Conversion.Int(VBMath.Rnd() * 8))
                 {
                     case 0:
                     case 1:
@@ -156,7 +157,7 @@ namespace Rin
             }
             else if (MessageStr.Trim().EndsWith("再见") || MessageStr.Trim().EndsWith("88"))
             {
-                switch ((int)Microsoft.VisualBasic.Conversion.Int(Microsoft.VisualBasic.VBMath.Rnd() * 8))
+                switch ((int)Conversion.Int(VBMath.Rnd() * 8))
                 {
                     case 0:
                     case 1:
@@ -179,16 +180,16 @@ namespace Rin
             else if (MessageStr.Contains("卖个萌"))
             {
                 List<JToken> Complex_Content = new List<JToken>();
-                Complex_Content.Add(WebQQ_Interface.WebQQ_Client.Get_Face((int)Math.Round((Microsoft.VisualBasic.VBMath.Rnd() * 100 + 1))));
+                Complex_Content.Add(WebQQ_Client.Get_Face((int)Math.Round((VBMath.Rnd() * 100 + 1))));
                 Complex_Content.Add(new JValue("测试成功啦!!!目前铃只会说几句话。。。数字和表情都是随机的"));
-                Complex_Content.Add(new JValue(Microsoft.VisualBasic.VBMath.Rnd().ToString()));
+                Complex_Content.Add(new JValue(VBMath.Rnd().ToString()));
                 Client.Send_Complex_Message(Message.from_uin, Complex_Content.ToArray(), Message.From_Group,3180000);
             }
             else if (MessageStr.Contains("抱"))Sender.Send("扑上去抱一下");
             return true;
         }
 
-        private static void ExtPollCallback(Newtonsoft.Json.Linq.JToken Message)
+        private static void ExtPollCallback(JToken Message)
         {
             Console.WriteLine(Message.ToString());
         }
@@ -198,39 +199,39 @@ namespace Rin
     internal sealed class Database
     {
         static String Data_Source;
-        static System.Data.SQLite.SQLiteConnection Data_Connection = new System.Data.SQLite.SQLiteConnection();
+        static SQLiteConnection Data_Connection = new SQLiteConnection();
         public static void Initiallize_DataBase()
         {
             Data_Source = System.IO.Path.Combine(Rin.My.MyProject.Application.Info.DirectoryPath, "Rin.sqlite");
-            System.Data.SQLite.SQLiteConnectionStringBuilder Conn_Str = new System.Data.SQLite.SQLiteConnectionStringBuilder();
+            SQLiteConnectionStringBuilder Conn_Str = new SQLiteConnectionStringBuilder();
             Conn_Str.DataSource = Data_Source;
             Data_Connection.ConnectionString = Conn_Str.ToString();
             Data_Connection.Open();
-            System.Data.SQLite.SQLiteCommand StaticCmd = new System.Data.SQLite.SQLiteCommand(Data_Connection);
+            SQLiteCommand StaticCmd = new SQLiteCommand(Data_Connection);
             StaticCmd.CommandText = "CREATE TABLE IF NOT EXISTS Library(Keyword TEXT, Answer TEXT); CREATE TABLE IF NOT EXISTS Reply(Keyword TEXT, Answer TEXT)";
             StaticCmd.ExecuteNonQuery();
         }
         public static void Del_Library_Item(String Keyword)
         {
-            System.Data.SQLite.SQLiteCommand StaticCmd = new System.Data.SQLite.SQLiteCommand(Data_Connection);
+            SQLiteCommand StaticCmd = new SQLiteCommand(Data_Connection);
             StaticCmd.CommandText = "DELETE FROM Library WHERE Keyword=@Keyword";
             StaticCmd.Parameters.AddWithValue("@Keyword", Keyword);
             StaticCmd.ExecuteNonQuery();
         }
         public static void Add_Library_Item(String Param)
         {
-            String Keyword = Param.Substring(0, Strings.InStr(Param, " ", Microsoft.VisualBasic.CompareMethod.Binary) - 1);
+            String Keyword = Param.Substring(0, Strings.InStr(Param, " ", CompareMethod.Binary) - 1);
             String Answer = Param.Substring(Keyword.Length).Trim();
             Database.Add_Library_Item(Keyword, Answer);
         }
         public static void Add_Library_Item(String Keyword, String Answer)
         {
-            System.Data.SQLite.SQLiteCommand StaticCmd = new System.Data.SQLite.SQLiteCommand(Data_Connection);
+            SQLiteCommand StaticCmd = new SQLiteCommand(Data_Connection);
             //删除指定条目
             StaticCmd.CommandText = "DELETE FROM Library WHERE Keyword=@Keyword";
             StaticCmd.Parameters.AddWithValue("@Keyword", Keyword);
             StaticCmd.ExecuteNonQuery();
-            StaticCmd = new System.Data.SQLite.SQLiteCommand(Data_Connection);
+            StaticCmd = new SQLiteCommand(Data_Connection);
             StaticCmd.CommandText = "INSERT INTO Library VALUES(@Keyword,@Answer)";
             StaticCmd.Parameters.AddWithValue("@Keyword", Keyword);
             StaticCmd.Parameters.AddWithValue("@Answer", Answer);
@@ -238,10 +239,10 @@ namespace Rin
         }
         public static String Find_Library_Item(String Keyword)
         {
-            System.Data.SQLite.SQLiteCommand StaticCmd = new System.Data.SQLite.SQLiteCommand(Data_Connection);
+            SQLiteCommand StaticCmd = new SQLiteCommand(Data_Connection);
             StaticCmd.CommandText = "SELECT * FROM Library WHERE (Keyword=@Keyword)";
             StaticCmd.Parameters.AddWithValue("@Keyword", Keyword);
-            System.Data.SQLite.SQLiteDataReader reader = StaticCmd.ExecuteReader();
+            SQLiteDataReader reader = StaticCmd.ExecuteReader();
             using (reader)
             while (reader.Read())return Conversions.ToString(reader["Answer"]);
             return null;
@@ -275,11 +276,11 @@ namespace Rin
 
         public static String[] Find_Reply_Items(String Keyword)
         {
-            System.Data.SQLite.SQLiteCommand StaticCmd = new System.Data.SQLite.SQLiteCommand(Data_Connection);
-            List<String> Results = new System.Collections.Generic.List<string>();
+            SQLiteCommand StaticCmd = new SQLiteCommand(Data_Connection);
+            List<String> Results = new List<string>();
             StaticCmd.CommandText = "SELECT * FROM Reply WHERE (Keyword=@Keyword)";
             StaticCmd.Parameters.AddWithValue("@Keyword", Keyword);
-            System.Data.SQLite.SQLiteDataReader reader = StaticCmd.ExecuteReader();
+            SQLiteDataReader reader = StaticCmd.ExecuteReader();
             using (reader)
             while (reader.Read())Results.Add(Conversions.ToString(reader["Answer"]));
             return Results.ToArray();
@@ -287,14 +288,14 @@ namespace Rin
 
         public static void Add_Reply_Item(String Param)
         {
-            String Keyword = Param.Substring(0, Strings.InStr(Param, " ", Microsoft.VisualBasic.CompareMethod.Binary) - 1);
+            String Keyword = Param.Substring(0, Strings.InStr(Param, " ", CompareMethod.Binary) - 1);
             String Answer = Param.Substring(Keyword.Length).Trim();
             Database.Add_Reply_Item(Keyword, Answer);
         }
 
         public static void Add_Reply_Item(String Keyword, String Answer)
         {
-            System.Data.SQLite.SQLiteCommand StaticCmd = new System.Data.SQLite.SQLiteCommand(Data_Connection);
+            SQLiteCommand StaticCmd = new SQLiteCommand(Data_Connection);
             StaticCmd.CommandText = "INSERT INTO Reply VALUES(@Keyword,@Answer)";
             StaticCmd.Parameters.AddWithValue("@Keyword", Keyword);
             StaticCmd.Parameters.AddWithValue("@Answer", Answer);
@@ -302,14 +303,14 @@ namespace Rin
         }
         public static void Del_Reply_Item(String Keyword)
         {
-            System.Data.SQLite.SQLiteCommand StaticCmd = new System.Data.SQLite.SQLiteCommand(Data_Connection);
+            SQLiteCommand StaticCmd = new SQLiteCommand(Data_Connection);
             StaticCmd.CommandText = "DELETE FROM Reply WHERE Keyword=@Keyword";
             StaticCmd.Parameters.AddWithValue("@Keyword", Keyword);
             StaticCmd.ExecuteNonQuery();
         }
         public static void Del_Reply_Item(String Keyword, String Answer)
         {
-            System.Data.SQLite.SQLiteCommand StaticCmd = new System.Data.SQLite.SQLiteCommand(Data_Connection);
+            SQLiteCommand StaticCmd = new SQLiteCommand(Data_Connection);
             StaticCmd.CommandText = "DELETE FROM Reply WHERE (Keyword=@Keyword AND Answer=@Answer)";
             StaticCmd.Parameters.AddWithValue("@Keyword", Keyword);
             StaticCmd.Parameters.AddWithValue("@Answer", Answer);
