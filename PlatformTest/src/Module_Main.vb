@@ -46,12 +46,11 @@ Module Module_Main
         Try
             Dim AI_Main As System.Reflection.Assembly
             AI_Main = Reflection.Assembly.LoadFile(My.Application.Info.DirectoryPath & "\" & AI)
-            Dim GetAI As Type
 
-            For Each GetAI In AI_Main.GetTypes
+            For Each AI_Type As Type In AI_Main.GetTypes
                 ' The first type whose short name is "AI" is used, whatever its namespace.
-                If GetAI.Name = "AI" Then
-                    AI_MainClass = AI_Main.CreateInstance(GetAI.FullName)
+                If AI_Type.Name = "AI" Then
+                    AI_MainClass = AI_Main.CreateInstance(AI_Type.FullName)
                     Exit For
                 End If
             Next
